@@ -111,6 +111,13 @@ Public Class UnifiedDirectory
                 End Try
             End Get
             Set(ByVal value As PBXTYPES)
+                Try
+                    Dim R As Microsoft.Win32.RegistryKey
+                    R = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Soldaria\TeamView\UnifiedDirectory", True)
+                    R.SetValue("PBXType", CInt(value))
+                    R.Close()
+                Catch ex As Exception
+                End Try
             End Set
         End Property
         Public Shared Function GetStatus(ByVal Extension As String) As CMSTCOM.CSTSTATION
