@@ -298,7 +298,7 @@ Public Class UnifiedDirectory
             If _C.State <> ConnectionState.Open Then Exit Sub
             Dim CM As SqlCommand
             CM = New SqlCommand("", _C)
-            CM.CommandText = "CREATE TABLE [dbo].[EM_T_USERS_ADFIELDS]([UniqueID] [int] IDENTITY(1,1) NOT NULL,[Name] [varchar](50) NULL,[Value] [varchar](50) NULL,[Instance] [int] NULL, CONSTRAINT [PK_EM_T_USERS_ADFIELDS] PRIMARY KEY CLUSTERED ([UniqueID](Asc))WITH (PAD_INDEX = OFF, STATISTICS_NORECOMPUTE = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS = ON, ALLOW_PAGE_LOCKS = ON) ON [PRIMARY]) ON [PRIMARY]"
+            CM.CommandText = "CREATE TABLE [dbo].[EM_T_USERS_ADFIELDS]([UniqueID] [int] IDENTITY(1,1) NOT NULL,[Name] [varchar](50) NULL,[FieldValue] [varchar](50) NULL,[Instance] [int] NULL, CONSTRAINT [PK_EM_T_USERS_ADFIELDS] PRIMARY KEY CLUSTERED ([UniqueID] Asc)WITH (PAD_INDEX = OFF, STATISTICS_NORECOMPUTE = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS = ON, ALLOW_PAGE_LOCKS = ON) ON [PRIMARY]) ON [PRIMARY]"
             CM.ExecuteNonQuery()
             CM.Dispose()
         End Sub
