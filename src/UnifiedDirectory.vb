@@ -803,7 +803,7 @@ Public Class UnifiedDirectory
         Public Sub Logmessage(ByVal msg As String)
             Try
                 Dim r As New Reg
-                If Not r.b.GetValue("LogEnabled", True) Then Exit Sub
+                If Not CBool(r.b.GetValue("LogEnabled", True)) Then Exit Sub
                 Dim Prefix As String = ""
                 Prefix = Web.HttpContext.Current.Request.ServerVariables("HTTP_X_FORWARDED_FOR")
                 If Prefix = "" Then Prefix = Web.HttpContext.Current.Request.ServerVariables("REMOTE_ADDR").Replace(":", "")
