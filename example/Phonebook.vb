@@ -23,11 +23,12 @@ Public Class Phonebook
         Dim Text As New UD.Language(ConnectionString)
         Dim Db As New UD.SQL(ConnectionString)
         Db.Connect()
+        Dim Heading As String = Text.FindText("[Phonebook]", "Heading", "Phone book")
         Dim Page As New StringBuilder
         Page.AppendFormat("<html><head><title>{0}</title></head><body style=""background:{1};color:{2}"">",
-                          Text.FindText("[Phonebook]", "Heading", "Phone book"), Context.Session("BackColor"), Context.Session("FontColor"))
+                          Heading, Context.Session("BackColor"), Context.Session("FontColor"))
         Page.AppendFormat("<h1 style=""background:{0};color:{1};border:2px solid {2}""><a href=""/"" style=""color:{1}"">{3}</a></h1>",
-                          Context.Session("BackHeadColor"), Context.Session("FontHeadColor"), Context.Session("BorderHeadColor"), Text.FindText("[Phonebook]", "Heading", "Phone book"))
+                          Context.Session("BackHeadColor"), Context.Session("FontHeadColor"), Context.Session("BorderHeadColor"), Heading)
         If Query = "" Then
             Dim Tree As UD.SQL.DirectoryTree = Db.GetDepartmentTreeData(Db.DepartmentTreeFields)
             If Tree IsNot Nothing Then
@@ -36,7 +37,8 @@ Public Class Phonebook
             End If
         Else
             Page.AppendFormat("<table style=""border:1px solid {0}""><tr>", Context.Session("BorderColor"))
-            For Each Name As String In {"Name", "Phone", "Department", "Title"}
+            Dim Columns As String() = {"Name", "Phone", "Department", "Title"}
+            For Each Name As String In Columns
                 Page.Append("<th>" & HttpUtility.HtmlEncode(Text.FindText("[Phonebook]", Name, Name)) & "</th>")
             Next
             Page.Append("</tr>")
@@ -44,10 +46,13 @@ Public Class Phonebook
             Using CM As New SqlCommand("SELECT Name, Phone, Department, Title FROM EM_T_USERS WHERE " & UD.ConvertURLQuerytoSQL(Query), Db.getConnection)
                 Using DR As SqlDataReader = CM.ExecuteReader()
                     Do While DR.Read()
-                        Dim Phone As String = HttpUtility.HtmlEncode(UD.FormatSQLValue(DR("Phone")))
-                        If Click2Call And Not IsDBNull(DR("Phone")) Then Phone = "<a href=""" & UD.Click2CallString.Replace("$$DESTINATION$$", Phone) & """>" & Phone & "</a>"
-                        Page.Append("<tr><td>" & HttpUtility.HtmlEncode(UD.FormatSQLValue(DR("Name"))) & "</td><td>" & Phone & "</td><td>" &
-                                    HttpUtility.HtmlEncode(UD.FormatSQLValue(DR("Department"))) & "</td><td>" & HttpUtility.HtmlEncode(UD.FormatSQLValue(DR("Title"))) & "</td></tr>")
+                        Page.Append("<tr>")
+                        For Each Name As String In Columns
+                            Dim Cell As String = HttpUtility.HtmlEncode(UD.FormatSQLValue(DR(Name)))
+                            If Name = "Phone" And Click2Call And Not IsDBNull(DR(Name)) Then Cell = "<a href=""" & UD.Click2CallString.Replace("$$DESTINATION$$", Cell) & """>" & Cell & "</a>"
+                            Page.Append("<td>" & Cell & "</td>")
+                        Next
+                        Page.Append("</tr>")
                     Loop
                 End Using
             End Using
