@@ -19,7 +19,8 @@ Public Class UnifiedDirectory
         Pairs = URL.Split("&"c)
         For Each Pair In Pairs
             AUX = Pair.Split("="c)
-            SQL = SQL & IIf(SQL = "", "", " AND ") & QuoteSQLName(AUX(0).Replace("%20", " ")) & "=" & QuoteSQLText(AUX(1).Replace("%20", " "))
+            If AUX.Length < 2 Then Continue For
+            SQL = SQL & IIf(SQL = "", "", " AND ") & QuoteSQLName(Uri.UnescapeDataString(AUX(0))) & "=" & QuoteSQLText(Uri.UnescapeDataString(AUX(1)))
         Next
         Return SQL
     End Function
@@ -31,7 +32,7 @@ Public Class UnifiedDirectory
     End Function
     Public Shared Function FormatSQLValue(ByVal D As Object, Optional ByVal DefaultValue As String = "-") As String
         If IsDBNull(D) Then Return DefaultValue
-        If D = "" Then Return DefaultValue
+        If Convert.ToString(D) = "" Then Return DefaultValue
         Return D.ToString
     End Function
     Public Shared Function GetLoginName(ByVal LoginName As String) As String
@@ -192,7 +193,8 @@ Public Class UnifiedDirectory
             Try
                 If _C Is Nothing Then
                     _C = New SqlConnection
-                ElseIf _C.State = ConnectionState.Closed Then
+                End If
+                If _C.State = ConnectionState.Closed Then
                     _C.Dispose()
                     _C.Close()
                     _C = Nothing
@@ -232,7 +234,7 @@ Public Class UnifiedDirectory
                     CM.Parameters.AddWithValue("@Name", If(Name, ""))
                     DR = CM.ExecuteReader()
                     DR.Read()
-                    If DR.HasRows Then
+                    If DR.HasRows AndAlso Not IsDBNull(DR("Value")) Then
                         ConfigValue = DR("Value")
                     End If
                     DR.Close()
@@ -277,6 +279,7 @@ Public Class UnifiedDirectory
                     Dim DR As SqlDataReader
                     Dim FoundNone As Boolean = False
                     If _C Is Nothing Then Connect()
+                    If _C.State <> ConnectionState.Open Then Connect()
                     If _C.State <> ConnectionState.Open Then Return False
                     CM = New SqlCommand("", _C)
                     CM.CommandText = "SELECT FieldValue FROM EM_T_USERS_ADFIELDS WHERE Fieldvalue = '(None)' AND Instance = " & Instance
@@ -295,6 +298,7 @@ Public Class UnifiedDirectory
         End Property
         Public Sub UpdateDatabase()
             If _C Is Nothing Then Connect()
+            If _C.State <> ConnectionState.Open Then Connect()
             If _C.State <> ConnectionState.Open Then Exit Sub
             Dim CM As SqlCommand
             CM = New SqlCommand("", _C)
@@ -390,7 +394,7 @@ Public Class UnifiedDirectory
                         Dim Q As String = "?"
                         If Parent Is Nothing = False Then
                             Q = Parent.Parameters(ParameterType.URL)
-                            Q = Q & IIf(Q = "?", "", "&") & _Field & "=" & _Value
+                            Q = Q & IIf(Q = "?", "", "&") & Uri.EscapeDataString(_Field) & "=" & Uri.EscapeDataString(_Value)
                         End If
                         Return Q
                     End If
@@ -455,6 +459,7 @@ Public Class UnifiedDirectory
         Public Function GetDepartmentTreeData(ByVal DepartmentFields As String) As DirectoryTree
             Try
                 If _C Is Nothing Then Connect()
+                If _C.State <> ConnectionState.Open Then Connect()
                 If _C.State <> ConnectionState.Open Then Return Nothing
                 Dim RT As DirectoryTree = Nothing
                 Dim Cat As String = Me("UD_DEPARTMENTTREE_SOURCE", "SQL")
@@ -621,7 +626,7 @@ Public Class UnifiedDirectory
             Dim x As Object = entry.NativeObject
 
             Dim search As New DirectoryServices.DirectorySearcher(entry)
-            search.Filter = "(cn=" & _filterAttribute & ")"
+            search.Filter = "(SAMAccountName=" & GetLoginName(Username) & ")"
             search.PropertiesToLoad.Add("memberOf")
             Dim groupNames As New StringBuilder
             Try
@@ -653,7 +658,7 @@ Public Class UnifiedDirectory
             search.PropertiesToLoad.Add("mail")
             Dim ResultList As New StringBuilder
             Try
-                Dim ldapA = entry.Properties("mail")
+                Dim ldapA = search.FindOne.Properties("mail")
                 For Each ldap In ldapA
                     ResultList.Append(ldap)
                     ResultList.Append("|")
@@ -754,7 +759,7 @@ Public Class UnifiedDirectory
         Function Encrypt(ByVal txtToEncrypt As String) As String
             On Error Resume Next
             'Translate the string passed in into bytes
-            Dim toBytes() As Byte = New System.Text.ASCIIEncoding().GetBytes(txtToEncrypt)
+            Dim toBytes() As Byte = New System.Text.UTF8Encoding().GetBytes(txtToEncrypt)
 
             'Create a CryptoStream and associate it with our software-encryption device
             Dim enc As ICryptoTransform = SymCrypt.CreateEncryptor(Key, Iv)
@@ -794,7 +799,7 @@ Public Class UnifiedDirectory
             ms.Close()
             sout.Close()
             'Convert the whole byte array of decrypted values into a string
-            Return New System.Text.ASCIIEncoding().GetString(decryptedBytes, 0, length)
+            Return New System.Text.UTF8Encoding().GetString(decryptedBytes, 0, length)
         End Function
 
     End Class
@@ -807,6 +812,7 @@ Public Class UnifiedDirectory
                 Dim Prefix As String = ""
                 Prefix = Web.HttpContext.Current.Request.ServerVariables("HTTP_X_FORWARDED_FOR")
                 If Prefix = "" Then Prefix = Web.HttpContext.Current.Request.ServerVariables("REMOTE_ADDR").Replace(":", "")
+                Prefix = Prefix.Replace("\", "").Replace("/", "")
                 Dim DirPath As String = r.b.GetValue("LogPath", Web.HttpContext.Current.Request.PhysicalApplicationPath + "\log\")
                 r = Nothing
                 Dim FilePath As String = DirPath & Prefix & "_Phonebook.log"
@@ -860,7 +866,7 @@ Public Class UnifiedDirectory
             CM.CommandText = "SELECT Value FROM EM_T_SYSTEMCONFIG WHERE Name = 'UD_WEBPB_LANGUAGE'"
             DR = CM.ExecuteReader()
             DR.Read()
-            If DR.HasRows Then
+            If DR.HasRows AndAlso Not IsDBNull(DR("Value")) Then
                 CultureName = DR("Value")
             End If
             DR.Close()
@@ -878,6 +884,7 @@ Public Class UnifiedDirectory
                         Section = Line
                     Else
                         Dim t As New Translation(Section, Line)
+                        If Values.Contains(t.Key) Then Values.Remove(t.Key)
                         Values.Add(t, t.Key)
                     End If
                 Loop

@@ -9,6 +9,8 @@ Public Class TextTests
     Public Sub URLQueryBecomesQuotedSQLFilter()
         Assert.Equal("[Department]='Sales Team' AND [Title]='O''Neil'", UD.ConvertURLQuerytoSQL("?Department=Sales%20Team&Title=O'Neil"))
         Assert.Equal("[a]]b]='1'", UD.ConvertURLQuerytoSQL("a]b=1"))
+        Assert.Equal("[Department]='Comptabilité'", UD.ConvertURLQuerytoSQL("?Department=Comptabilit%C3%A9&Title"))
+        Assert.Equal("", UD.ConvertURLQuerytoSQL(""))
     End Sub
 
     <Fact>
@@ -16,6 +18,7 @@ Public Class TextTests
         Assert.Equal("-", UD.FormatSQLValue(DBNull.Value))
         Assert.Equal("n/a", UD.FormatSQLValue("", "n/a"))
         Assert.Equal("Sales", UD.FormatSQLValue("Sales"))
+        Assert.Equal("2101", UD.FormatSQLValue(2101))
     End Sub
 
     <Fact>

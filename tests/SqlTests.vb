@@ -29,6 +29,8 @@ Public Class SqlTests
         Assert.Equal(ConnectionState.Open, S.getConnection.State)
         S.Disconnect()
         Assert.Null(S.getConnection)
+        Assert.True(S.Connect())
+        S.Disconnect()
         Assert.Equal("none", S("UD_NOT_SET", "none"))
         Assert.Equal(ConnectionState.Open, S.getConnection.State)
     End Sub
@@ -77,7 +79,6 @@ Public Class SqlTests
     <Fact>
     Public Sub ADFieldTableIsCreatedAndAskedForNone()
         Dim S As New UD.SQL(ConnectionString)
-        S.Connect()
         S.UpdateDatabase()
         Run("INSERT INTO EM_T_USERS_ADFIELDS (UniqueID, Name, FieldValue, Instance) VALUES (1, 'department', '(None)', 1), (2, 'title', 'Manager', 2)")
         Assert.True(S.LoadADFieldData(1))
@@ -87,13 +88,14 @@ Public Class SqlTests
     <Fact>
     Public Sub DepartmentTreeFromUserColumns()
         Run("DELETE FROM EM_T_USERS")
-        Run("INSERT INTO EM_T_USERS (Name, Phone, Department, Title) VALUES ('Ann', '100', 'Sales', 'Manager'), ('Bob', '101', 'Sales', 'Clerk'), ('Cid', '102', 'IT', 'Clerk')")
+        Run("INSERT INTO EM_T_USERS (Name, Phone, Department, Title) VALUES ('Ann', '100', 'Sales', 'Manager'), ('Bob', '101', 'Sales', 'Clerk'), ('Cid', '102', 'IT', 'Clerk'), ('Eve', '103', 'R&D', 'Engineer')")
         Dim S As New UD.SQL(ConnectionString)
         S.Connect()
         S.DepartmentTreeSource = "SQL"
         Dim Tree As UD.SQL.DirectoryTree = S.GetDepartmentTreeData("Department,Title")
-        Assert.Equal({"IT", "Sales"}, Tree.Nodes.Select(Function(N) N.Value))
-        Dim Sales As UD.SQL.DirectoryTree = Tree.Nodes(1)
+        Assert.Equal({"IT", "R&D", "Sales"}, Tree.Nodes.Select(Function(N) N.Value))
+        Assert.Equal("[Department]='R&D'", UD.ConvertURLQuerytoSQL(Tree.Nodes(1).Parameters()))
+        Dim Sales As UD.SQL.DirectoryTree = Tree.Nodes(2)
         Assert.Equal({"Clerk", "Manager"}, Sales.Nodes.Select(Function(N) N.Value))
         Dim Clerk As UD.SQL.DirectoryTree = Sales.Nodes(0)
         Assert.Equal("?Department=Sales&Title=Clerk", Clerk.Parameters())

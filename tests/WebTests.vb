@@ -51,5 +51,13 @@ Public Class WebTests
         Dim L As New UD.Language(ConnectionString, "xx-XX")
         Assert.Equal("Job title", L.FindText("[Phonebook]", "Title", "Title"))
         Assert.Equal("Fax", L.FindText("[Phonebook]", "Fax", "Fax"))
+        Dim French As String = Path.Combine(Root, "example/Languages/fr-FR.ini")
+        File.WriteAllText(French, "[Phonebook]" & vbLf & "Title=Fonction" & vbLf)
+        Try
+            S("UD_WEBPB_LANGUAGE") = "fr-FR"
+            Assert.Equal("Fonction", New UD.Language(ConnectionString).FindText("[Phonebook]", "Title", "Title"))
+        Finally
+            File.Delete(French)
+        End Try
     End Sub
 End Class
