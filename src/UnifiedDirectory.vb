@@ -584,17 +584,13 @@ Public Class UnifiedDirectory
     End Class
 
     Public Class ActiveDirectory
-        ' Fields
         Private Shared _path As String = ""
         Private Shared _filterAttribute As String = ""
         Private Shared _PhoneBookVerification As String
         Private Shared _PhonebookAdministrator As String
-        ' Methods
         Shared Sub New()
-            Dim str As String = "PhoneBookVerification"
-            PhoneBookVerification = str
-            str = "PhonebookAdministrator"
-            PhonebookAdministrator = str
+            PhoneBookVerification = "PhoneBookVerification"
+            PhonebookAdministrator = "PhonebookAdministrator"
         End Sub
 
         Public Sub New(ByVal path As String)
@@ -602,20 +598,20 @@ Public Class UnifiedDirectory
         End Sub
 
         Public Shared Function IsAuthenticated(ByVal domain As String, ByVal username As String, ByVal pwd As String) As Boolean
-            Dim str As String = (domain & "\" & username)
-            Dim entry As New DirectoryServices.DirectoryEntry("", str, pwd)
+            Dim domainAndUsername As String = domain & "\" & username
+            Dim entry As New DirectoryServices.DirectoryEntry("", domainAndUsername, pwd)
             Try
                 Dim obj As Object = entry.NativeObject
-                Dim searcher2 As New DirectoryServices.DirectorySearcher(entry)
-                searcher2.Filter = ("(SAMAccountName=" & username & ")")
-                searcher2.PropertiesToLoad.Add("cn")
-                Dim result As DirectoryServices.SearchResult = searcher2.FindOne
-                If (result Is Nothing) Then
+                Dim searcher As New DirectoryServices.DirectorySearcher(entry)
+                searcher.Filter = "(SAMAccountName=" & username & ")"
+                searcher.PropertiesToLoad.Add("cn")
+                Dim result As DirectoryServices.SearchResult = searcher.FindOne
+                If result Is Nothing Then
                     Return False
                 End If
                 _path = result.Path
                 _filterAttribute = CStr(result.Properties("cn")(0))
-            Catch exception1 As Exception
+            Catch ex As Exception
                 Return False
             End Try
             Return True
@@ -639,14 +635,14 @@ Public Class UnifiedDirectory
                     dn = CStr(result.Properties("memberOf")(propertyCounter))
                     equalsIndex = dn.IndexOf("=", 1)
                     commaIndex = dn.IndexOf(",", 1)
-                    If (-1 = equalsIndex) Then
+                    If equalsIndex = -1 Then
                         Return Nothing
                     End If
-                    groupNames.Append(dn.Substring((equalsIndex + 1), (commaIndex - equalsIndex) - 1))
+                    groupNames.Append(dn.Substring(equalsIndex + 1, commaIndex - equalsIndex - 1))
                     groupNames.Append("|")
                 Next propertyCounter
-            Catch exception1 As Exception
-                Throw New Exception(("Error obtaining group names. " & exception1.Message))
+            Catch ex As Exception
+                Throw New Exception("Error obtaining group names. " & ex.Message)
             End Try
             Return groupNames.ToString
         End Function
@@ -658,13 +654,13 @@ Public Class UnifiedDirectory
             search.PropertiesToLoad.Add("mail")
             Dim ResultList As New StringBuilder
             Try
-                Dim ldapA = search.FindOne.Properties("mail")
-                For Each ldap In ldapA
-                    ResultList.Append(ldap)
+                Dim mails = search.FindOne.Properties("mail")
+                For Each mail In mails
+                    ResultList.Append(mail)
                     ResultList.Append("|")
-                Next ldap
-            Catch exception1 As Exception
-                Throw New Exception(("Error obtaining group names. " & exception1.Message))
+                Next mail
+            Catch ex As Exception
+                Throw New Exception("Error obtaining group names. " & ex.Message)
             End Try
             Return ResultList.ToString
         End Function
@@ -686,13 +682,12 @@ Public Class UnifiedDirectory
             End Set
         End Property
 
-        ' Methods
-        Public Shared Function VerifyLogin(ByVal [username] As String, ByVal [password] As String, Optional ByVal Domain As String = "") As UserAttributes
+        Public Shared Function VerifyLogin(ByVal username As String, ByVal password As String, Optional ByVal Domain As String = "") As UserAttributes
             Dim attributes As New UserAttributes
             Try
                 If Domain <> "" Then _path = "LDAP://" + Domain
                 attributes.UserRole = UserRoles.User
-                Dim memberOf As String = GetGroups([username], [password], _path)
+                Dim memberOf As String = GetGroups(username, password, _path)
                 If (InStr(memberOf, PhoneBookVerification) <> 0) Then attributes.PhonebookVerification = True
 
                 If (InStr(memberOf, PhonebookAdministrator) <> 0) Then
@@ -704,7 +699,6 @@ Public Class UnifiedDirectory
                 Return attributes
             End Try
         End Function
-        ' Nested Types
         Public Class UserAttributes
             Public UserRole As UserRoles = UserRoles.None
             Public PhonebookVerification As Boolean = False
@@ -754,7 +748,6 @@ Public Class UnifiedDirectory
 
         Private SymCrypt As SymmetricAlgorithm = SymmetricAlgorithm.Create("Rijndael")
 
-        ' Methods
         '***********************************************
         Function Encrypt(ByVal txtToEncrypt As String) As String
             On Error Resume Next
