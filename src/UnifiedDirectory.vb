@@ -867,12 +867,12 @@ Public Class UnifiedDirectory
             C.Close()
             C.Dispose()
             Try
-                Dim FileXML As IO.StreamReader
+                Dim IniFile As IO.StreamReader
                 Dim Line As String
                 Dim Section As String = ""
-                FileXML = New IO.StreamReader(Web.HttpContext.Current.Request.PhysicalApplicationPath & "/Languages/" & CultureName & ".ini", System.Text.Encoding.GetEncoding("iso-8859-1"))
-                Do While FileXML.EndOfStream = False
-                    Line = FileXML.ReadLine()
+                IniFile = New IO.StreamReader(Web.HttpContext.Current.Request.PhysicalApplicationPath & "/Languages/" & CultureName & ".ini", System.Text.Encoding.GetEncoding("iso-8859-1"))
+                Do While IniFile.EndOfStream = False
+                    Line = IniFile.ReadLine()
                     If Line.StartsWith("[") Then
                         Section = Line
                     Else
@@ -881,14 +881,14 @@ Public Class UnifiedDirectory
                         Values.Add(t, t.Key)
                     End If
                 Loop
-                FileXML.Close()
+                IniFile.Close()
             Catch ex As Exception
             End Try
         End Sub
         Public Function FindText(ByVal Page As String, ByVal Name As String, ByVal DefaultText As String) As String
             Try
                 If Values.Contains(Page & "," & Name) Then
-                    Return Values.Item(Page & "," & Name).value
+                    Return Values.Item(Page & "," & Name).Value
                 End If
                 Return DefaultText
             Catch ex As Exception
