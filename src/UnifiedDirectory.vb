@@ -809,7 +809,7 @@ Public Class UnifiedDirectory
                 Dim DirPath As String = r.b.GetValue("LogPath", Web.HttpContext.Current.Request.PhysicalApplicationPath + "\log\")
                 r = Nothing
                 Dim FilePath As String = DirPath & Prefix & "_Phonebook.log"
-                Dim LogFile As Long = FreeFile()
+                Dim LogFile As Integer = FreeFile()
 
                 ' Make sure File is not bigger than 1mg, if it is remove it'
                 Try
