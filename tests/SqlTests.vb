@@ -90,7 +90,6 @@ Public Class SqlTests
         Run("DELETE FROM EM_T_USERS")
         Run("INSERT INTO EM_T_USERS (Name, Phone, Department, Title) VALUES ('Ann', '100', 'Sales', 'Manager'), ('Bob', '101', 'Sales', 'Clerk'), ('Cid', '102', 'IT', 'Clerk'), ('Eve', '103', 'R&D', 'Engineer')")
         Dim S As New UD.SQL(ConnectionString)
-        S.Connect()
         S.DepartmentTreeSource = "SQL"
         Dim Tree As UD.SQL.DirectoryTree = S.GetDepartmentTreeData("Department,Title")
         Assert.Equal({"IT", "R&D", "Sales"}, Tree.Nodes.Select(Function(N) N.Value))
@@ -111,7 +110,6 @@ Public Class SqlTests
         Run("DELETE FROM EM_T_DIRECTORY_TREE")
         Run("INSERT INTO EM_T_DIRECTORY_TREE (BranchName, Priority) VALUES ('Europe,Sales', 2), ('Asia', 3), ('Europe,IT', 1)")
         Dim S As New UD.SQL(ConnectionString)
-        S.Connect()
         S.DepartmentTreeSource = "AD"
         Dim Tree As UD.SQL.DirectoryTree = S.GetDepartmentTreeData("")
         Assert.Equal({"Europe", "Asia"}, Tree.Nodes.Select(Function(N) N.Value))
